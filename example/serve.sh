@@ -16,7 +16,7 @@ mkdir -p "$run/site/bin/fop"
 ln -s /usr/bin/fop "$run/site/bin/fop/fop.bat"
 sed -e "s|RUN|$run|g" -e "s|FCGI_PORT|$fcgi_port|g" -e "s|PORT|$port|g" "$here/nginx.conf" > "$run/nginx.conf"
 
-MONO_IOMAP=all PATH="$(dirname "$here")/stubs:$PATH" fastcgi-mono-server4 /applications=/:"$run/site" /socket=tcp:127.0.0.1:$fcgi_port > "$run/fastcgi.log" 2>&1 &
+PATH="$(dirname "$here")/stubs:$PATH" fastcgi-mono-server4 /applications=/:"$run/site" /socket=tcp:127.0.0.1:$fcgi_port > "$run/fastcgi.log" 2>&1 &
 fcgi_pid=$!
 nginx -c "$run/nginx.conf" &
 nginx_pid=$!
