@@ -39,8 +39,9 @@ Public Class rdXslFoTemplate
                 Me.subGetChartImage(eleLoopChart, s)
             Next
 
-            ' The substituted text overwrites the template file in place, because FOP receives
-            ' the template by file name, not by content.
+            ' The substituted text goes to a new file of this run in the data cache, because FOP
+            ' receives the template by file name, not by content. The template itself stays as it is.
+            sXslFoTemplateFilename = st.DataCacheLocation(Nothing) & Path.DirectorySeparatorChar & "XslFoTemplate-" & Guid.NewGuid.ToString() & ".xsl"
             Dim sw As New StreamWriter(sXslFoTemplateFilename)
             sw.Write(s)
             sw.Close()
@@ -131,10 +132,11 @@ Public Class rdXslFoTemplate
                     sFopConfig &= "/fop.xconf"
                 End If
             End If
-            Dim sArguments As String = "-xml " & tempXmlDataFilename & " -xsl " & sXslFoTemplateFilename & paramstring & " -pdf " & msPdfFormOutputFilename
+            ' Each path is quoted, so one with a space stays one argument.
+            Dim sArguments As String = "-xml " & Chr(34) & tempXmlDataFilename & Chr(34) & " -xsl " & Chr(34) & sXslFoTemplateFilename & Chr(34) & paramstring & " -pdf " & Chr(34) & msPdfFormOutputFilename & Chr(34)
             ' -c is added only when the config file exists. Otherwise FOP runs with no config
             ' argument.
-            If IO.File.Exists(sFopConfig) Then sArguments &= " -c " & sFopConfig
+            If IO.File.Exists(sFopConfig) Then sArguments &= " -c " & Chr(34) & sFopConfig & Chr(34)
             Dim si As ProcessStartInfo
             si = New ProcessStartInfo(FopPath, sArguments)
             si.UseShellExecute = False

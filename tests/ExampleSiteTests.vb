@@ -21,6 +21,8 @@ Public Class ExampleSiteTests
         Assert.Contains("Harbour Foods, North: 1200", sText)
         Assert.Contains("Mill Street Bakery, West: 430", sText)
         Assert.Contains("/Subtype /Image", Encoding.ASCII.GetString(bPdf))
+        ' The template keeps its chart's ID for the next run.
+        Assert.Contains("url('rdOrdersChart')", File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("RD_EXAMPLE_SITE"), "_Templates", "orders.xsl")))
     End Sub
 
     <Fact>
