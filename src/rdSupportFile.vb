@@ -39,7 +39,7 @@ Friend Class rdSupportFile
         If Not localAppPath.EndsWith(slash) Then localAppPath &= slash
         If fileName.Contains("?") Then fileName = fileName.Split("?"c)(0)
 
-        If IO.File.Exists(localAppPath & "_SupportFiles\" & fileName) Then
+        If IO.File.Exists(localAppPath & "_SupportFiles" & slash & fileName) Then
             subFolder = "_SupportFiles/"
         Else
             Select Case suppFileType

@@ -78,6 +78,7 @@ Public Class rdXslFoTemplate
                 Dim JavaReader As StreamReader = JavaProcess.StandardError
                 Dim JavaCheck As String = JavaReader.ReadToEnd
                 JavaReader.Close()
+                JavaProcess.Close()
 
                 ' Output not starting with "java version" is accepted only if it contains
                 ' "1.6" and not "1.7". Anything else throws.
@@ -160,18 +161,18 @@ Public Class rdXslFoTemplate
                 Dim stopWriteToTextFile As String = WriteToTextFile(sErrorFromRunPdf)
                 System.Threading.Thread.Sleep(3000)
                 'Give it time to create the first MSDN error in the write  file - under heavy load where can have more than one write - no time to figure out thread-safe and only care  about the first error anyhow - need to look into wrts that occurred when waiting for the error IO...
-                p.Close()
-                ' The exit code is not read. A PDF that exists and is at least one byte long
-                ' is the only success test.
-                If Not IO.File.Exists(msPdfFormOutputFilename) Then
-                    Throw New Exception("Error creating the XSL-FO PDF output file.")
-                End If
-                Dim oFI As New System.IO.FileInfo(msPdfFormOutputFilename)
-                Dim lsize As Long = oFI.Length
-                If lsize < 1 Then
-                    Throw New Exception("Error creating the XSL-FO PDF output file.")
-                End If
+                If p IsNot Nothing Then p.Close()
             End Try
+            ' The exit code is not read. A PDF that exists and is at least one byte long
+            ' is the only success test.
+            If Not IO.File.Exists(msPdfFormOutputFilename) Then
+                Throw New Exception("Error creating the XSL-FO PDF output file.")
+            End If
+            Dim oFI As New System.IO.FileInfo(msPdfFormOutputFilename)
+            Dim lsize As Long = oFI.Length
+            If lsize < 1 Then
+                Throw New Exception("Error creating the XSL-FO PDF output file.")
+            End If
         Catch ex As Exception
             ' All failures leave as one exception, with the cause kept as the inner exception.
             Throw New Exception("Error in FO-XSL PDF generation process.", ex)
