@@ -5,8 +5,8 @@ Imports System.Xml
 Imports System.Web
 Imports System.IO
 Imports System.Web.HttpContext
-Imports rdNewtonsoft.Json
-Imports rdNewtonsoft.Json.Linq
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
 #End Region
 
 ''' <summary>
