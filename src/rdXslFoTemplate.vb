@@ -33,7 +33,7 @@ Public Class rdXslFoTemplate
 
             ' The template is handled as plain text so an ImageID is replaced wherever it
             ' appears, in attributes or in text.
-            Dim s As String = xmlXslFoTemplate.OuterXml.ToString
+            Dim s As String = xmlXslFoTemplate.OuterXml
             Dim eleLoopChart As XmlElement = Nothing
             For Each eleLoopChart In lsEle
                 Me.subGetChartImage(eleLoopChart, s)
@@ -66,15 +66,15 @@ Public Class rdXslFoTemplate
 
         Try
             'Confirm Java 1.3 or later exists
-            Dim sSid As ProcessStartInfo
+            Dim JavaStartInfo As ProcessStartInfo
             ' java -version prints to standard error, which is why only stderr is redirected
             ' and read.
-            sSid = New ProcessStartInfo("java.exe", "-version")
-            sSid.UseShellExecute = False
-            sSid.RedirectStandardError = True
-            sSid.WorkingDirectory = rdState.sGetPhysicalPath
+            JavaStartInfo = New ProcessStartInfo("java.exe", "-version")
+            JavaStartInfo.UseShellExecute = False
+            JavaStartInfo.RedirectStandardError = True
+            JavaStartInfo.WorkingDirectory = rdState.sGetPhysicalPath
             Try
-                Dim JavaProcess As Process = Process.Start(sSid)
+                Dim JavaProcess As Process = Process.Start(JavaStartInfo)
                 Dim JavaReader As StreamReader = JavaProcess.StandardError
                 Dim JavaCheck As String = JavaReader.ReadToEnd
                 JavaReader.Close()
@@ -158,7 +158,7 @@ Public Class rdXslFoTemplate
                 Throw ex
             Finally
                 ' Error text is saved to a file only when FOP wrote something to stderr.
-                Dim stopWriteToTextFile As String = WriteToTextFile(sErrorFromRunPdf)
+                WriteToTextFile(sErrorFromRunPdf)
                 System.Threading.Thread.Sleep(3000)
                 'Give it time to create the first MSDN error in the write  file - under heavy load where can have more than one write - no time to figure out thread-safe and only care  about the first error anyhow - need to look into wrts that occurred when waiting for the error IO...
                 If p IsNot Nothing Then p.Close()
@@ -263,13 +263,12 @@ Public Class rdXslFoTemplate
     Public Function StreamToFile(ByVal DataStream As Stream) As String
 
         'Create a filestream, use Read access so that DataStream Stream can read it.
-        Dim FileStream As String = Nothing
+        Dim sFileName As String = Nothing
         ' Returns the file path for a FileStream and writes a MemoryStream to a temporary
         ' export file. Any other stream type yields Nothing.
         If DataStream.GetType.Name = "FileStream" Then
-            FileStream = CType(DataStream, FileStream).Name
+            sFileName = CType(DataStream, FileStream).Name
         ElseIf DataStream.GetType.Name = "MemoryStream" Then
-            Dim st As New rdState
             Dim sDownloadFileName As String = ""
             Dim sDownloadURL As String = ""
             rdState.MakeTempExportDownloadFilename(".xml", sDownloadURL, sDownloadFileName)
@@ -285,10 +284,10 @@ Public Class rdXslFoTemplate
             Finally
                 f.Close()
                 lStream.Position = iStreamPosition
-                FileStream = sDownloadFileName
+                sFileName = sDownloadFileName
             End Try
         End If
 
-        Return FileStream
+        Return sFileName
     End Function
 End Class
