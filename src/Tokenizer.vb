@@ -71,13 +71,13 @@ Friend Class Tokenizer
         If MaxTokens = 1 Then
             M = Regex.Match(TokenString, sToken, RegexOptions.None)
             If M.Success Then
-                subAddToken(TokenString, M.Value, CType(M.Index, String), LookForBracketingQuotes, bUniqueValuesOnly)
+                subAddToken(TokenString, M.Value, M.Index, LookForBracketingQuotes, bUniqueValuesOnly)
             End If
         Else
             Dim MC As MatchCollection
             MC = Regex.Matches(TokenString, sToken, RegexOptions.None)
             For Each M In MC
-                subAddToken(TokenString, M.Value, CType(M.Index, String), LookForBracketingQuotes, bUniqueValuesOnly)
+                subAddToken(TokenString, M.Value, M.Index, LookForBracketingQuotes, bUniqueValuesOnly)
                 ' Matches are counted even when skipped as duplicates, so MaxTokens limits
                 ' matches examined, not tokens kept.
                 nCtr += 1
@@ -91,7 +91,7 @@ Friend Class Tokenizer
     ''' </summary>
     Private Sub subAddToken(ByRef TokenString As String, _
                             ByVal sMatchValue As String, _
-                            ByVal nMatchIndex As String, _
+                            ByVal nMatchIndex As Integer, _
                             ByVal LookForBracketingQuotes As Boolean, _
                             ByVal bUniqueValuesOnly As Boolean)
 
@@ -111,7 +111,7 @@ Friend Class Tokenizer
         Me.Tokens(nTokens).Text = sMatchValue
         ' Part 0 is @Type with optional !encodings. For "@Request!Html!Url.Id~", Encodings is
         ' {"Html","Url"} and Type is "Request".
-        Dim sLeft As String() = sMatchValue.Split(CType(".", Char))
+        Dim sLeft As String() = sMatchValue.Split("."c)
         If sLeft(0).Contains("!") Then
             Dim sParts As String() = sLeft(0).Split("!"c)
             ReDim Me.Tokens(nTokens).Encodings(sParts.Length - 2)
@@ -169,12 +169,12 @@ Friend Class Tokenizer
         ' Needs a character on both sides of the match, the same quote on each.
         ' "'@Request.Id~'" is marked SingleQuoted. A token at position 0 or at the end of the
         ' string is never marked.
-        If LookForBracketingQuotes = True AndAlso CType(nMatchIndex, Double) > 0 Then
-            Dim nEndPos As Integer = CType(CType(nMatchIndex, Double) + CType(sMatchValue.Length, Double), Integer)
+        If LookForBracketingQuotes = True AndAlso nMatchIndex > 0 Then
+            Dim nEndPos As Integer = nMatchIndex + sMatchValue.Length
             If nEndPos < TokenString.Length Then
-                If CType(TokenString(CType(CType(nMatchIndex, Double) - 1, Integer)), String) = Chr(34) AndAlso TokenString.Substring(nEndPos, 1) = Chr(34) Then
+                If TokenString(nMatchIndex - 1) = Chr(34) AndAlso TokenString.Substring(nEndPos, 1) = Chr(34) Then
                     Me.Tokens(Me.Tokens.Length - 1).DoubleQuoted = True
-                ElseIf CType(TokenString(CType(CType(nMatchIndex, Double) - 1, Integer)), String) = "'" AndAlso TokenString.Substring(nEndPos, 1) = "'" Then
+                ElseIf TokenString(nMatchIndex - 1) = "'" AndAlso TokenString.Substring(nEndPos, 1) = "'" Then
                     Me.Tokens(Me.Tokens.Length - 1).SingleQuoted = True
                 End If
             End If
